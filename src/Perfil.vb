@@ -833,6 +833,8 @@ Erro_Coluna_Existe:
 				End If
 			Else
 				Call oErro.CR_ExibeErros(45, "", 16, "Perfil: Salva", 1)
+				mRetorno = 2
+				GoTo ProcImpressao
 			End If
 		Else
 			If pModo <> 1 Then
@@ -858,6 +860,8 @@ Erro_Coluna_Existe:
 				lSQL = lSQL & " WHERE Codigo=$[" & mCodigo & "]"
 			Else
 				Call oErro.CR_ExibeErros(15, "", 16, "Perfil: Salva", 1)
+				mRetorno = 2
+				GoTo ProcImpressao
 			End If
 		End If
 		
@@ -1070,11 +1074,11 @@ TrataErro:
 		' An empty pCodRecurso lists the resources of the module. A given code returns that one
 		' resource with the profile's privilege and the default privilege.
 		If pCodRecurso = "" Then
-			lSQL = "SELECT DISTINCT RS.CodRecurso, R.CodPerfil "
+			lSQL = "SELECT DISTINCT RS.ItemKey, RS.PrivilegioPadrao, R.Privilegio, R.CodPerfil "
 			lSQL = lSQL & " FROM (SIS_RECURSO_SISTEMA RS LEFT JOIN SIS_PERFIL_RECURSO R"
 			lSQL = lSQL & " ON (RS.NroModulo =R.NroModulo NULL"
 			lSQL = lSQL & " AND RS.ItemKey = R.CodRecurso NULL"
-			lSQL = lSQL & " AND R.CodPerfil NULL=$[" & UCase(pCodPerfil) & "])"
+			lSQL = lSQL & " AND R.CodPerfil NULL=$[" & UCase(pCodPerfil) & "]))"
 			lSQL = lSQL & " WHERE RS.NroModulo=%" & CStr(pModulo)
 			lSQL = lSQL & " ORDER BY RS.ItemKey"
 		Else
@@ -1133,7 +1137,7 @@ TrataErro:
 			lSQL = lSQL & " FROM (SIS_CUSTOMIZACAO C LEFT JOIN SIS_PERFIL_CUSTOM PC"
 			lSQL = lSQL & " ON (C.Modulo =PC.NroModulo NULL"
 			lSQL = lSQL & " AND C.Identificacao = PC.CodRecurso NULL"
-			lSQL = lSQL & " AND PC.CodPerfil NULL=$[" & UCase(pCodPerfil) & "])"
+			lSQL = lSQL & " AND PC.CodPerfil NULL=$[" & UCase(pCodPerfil) & "]))"
 			lSQL = lSQL & " WHERE C.Modulo=%" & CStr(pModulo)
 			lSQL = lSQL & " ORDER BY C.Identificacao"
 		Else
@@ -1196,7 +1200,7 @@ TrataErro:
 			lSQL = "SELECT DISTINCT TP.*, PT.CodPerfil "
 			lSQL = lSQL & " FROM (TIPO_PESSOA TP LEFT JOIN SIS_PERFIL_TIPOPESSOA PT"
 			lSQL = lSQL & " ON (TP.tppCodTipoPessoa =PT.CodTipoPessoa NULL"
-			lSQL = lSQL & " AND PT.CodPerfil NULL=$[" & UCase(pCodPerfil) & "])"
+			lSQL = lSQL & " AND PT.CodPerfil NULL=$[" & UCase(pCodPerfil) & "]))"
 			lSQL = lSQL & " WHERE TP.tppCodTipoPessoa=$[" & pCodTpPessoa & "]"
 		End If
 		

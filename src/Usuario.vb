@@ -1121,7 +1121,7 @@ Public Function GravaSenhaSysAdmin(ByVal pSenha As String) As Boolean
   wSQL = wSQL & " WHERE UserID=$[SYSADMIN]"
   With oSql
     If .CR_Traduz(wSQL) Then
-      iRs = goBDCnx.Execute(wSQL, , 0)
+      iRs = goBDCnx.Execute(.CR_SQLGerado, , 0)
     Else
       Call oErro.CR_ExibeErros(1019, .CR_MsgErro & vbCrLf & .CR_SQLGerado, 16, "Usuário: Grava Senha do SysAdmin", 0)
       Exit Function
