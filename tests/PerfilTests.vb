@@ -25,12 +25,8 @@ Public Class PerfilTests
     Dim oPerfil As Perfil = NovoPerfil("P1", 1, "1000")
     oPerfil.ProcessaVincRecurso("P1", 1, "CAD01", "1010")
     oPerfil.BuscaVincRecurso("P1", 1, "")
-    Dim oLidos As New List(Of String)
-    While oPerfil.Retorno = 0
-      oLidos.Add(oPerfil.PerfilCodRecurso & "|" & oPerfil.PerfilPrivRecurso & "|" & oPerfil.PerfilPrivPadrao & "|" & oPerfil.Codigo)
-      oPerfil.LeProximoVinculo(4)
-    End While
-    Assert.Equal({"CAD||1000|", "CAD01|1010|1100|P1", "CAD02||1000|"}, oLidos)
+    Assert.Equal({"CAD||1000|", "CAD01|1010|1100|P1", "CAD02||1000|"},
+                 Vinculos(oPerfil, 4, Function() oPerfil.PerfilCodRecurso & "|" & oPerfil.PerfilPrivRecurso & "|" & oPerfil.PerfilPrivPadrao & "|" & oPerfil.Codigo))
   End Sub
 
   <Fact>
@@ -40,12 +36,8 @@ Public Class PerfilTests
     oPerfil.ProcessaVincCustom("P1", 1, "C2", "1000")
     oPerfil.ProcessaVincCustom("P1", 1, "C2", "1010")
     oPerfil.BuscaVincCustomizacao("P1", 1, "")
-    Dim oLidos As New List(Of String)
-    While oPerfil.Retorno = 0
-      oLidos.Add(oPerfil.PerfilCodRecurso & "|" & oPerfil.PerfilPrivRecurso & "|" & oPerfil.PerfilPrivPadrao & "|" & oPerfil.Codigo)
-      oPerfil.LeProximoVinculo(5)
-    End While
-    Assert.Equal({"C1||1000|", "C2|1010|0000|P1"}, oLidos)
+    Assert.Equal({"C1||1000|", "C2|1010|0000|P1"},
+                 Vinculos(oPerfil, 5, Function() oPerfil.PerfilCodRecurso & "|" & oPerfil.PerfilPrivRecurso & "|" & oPerfil.PerfilPrivPadrao & "|" & oPerfil.Codigo))
   End Sub
 
   <Fact>
@@ -54,10 +46,7 @@ Public Class PerfilTests
     Dim oPerfil As Perfil = NovoPerfil("P1", 1, "1000")
     oPerfil.ProcessaVincTipoPessoa("P1", "F", 1)
     oPerfil.BuscaVincTipoPessoa("P1", "F")
-    Assert.Equal(0, oPerfil.Retorno)
-    Assert.Equal("F|Funcionario|P1", oPerfil.PerfilCodTipoPessoa & "|" & oPerfil.PerfilNomeTipoPessoa & "|" & oPerfil.Codigo)
-    oPerfil.LeProximoVinculo(6)
-    Assert.Equal(1, oPerfil.Retorno)
+    Assert.Equal({"F|Funcionario|P1"}, Vinculos(oPerfil, 6, Function() oPerfil.PerfilCodTipoPessoa & "|" & oPerfil.PerfilNomeTipoPessoa & "|" & oPerfil.Codigo))
   End Sub
 
   <Fact>
