@@ -210,7 +210,7 @@ Public Class Perfil
 			
 			'Vincula Modulos
 			lSQL = "SELECT * FROM SIS_PERFIL_MODULO"
-			lSQL = lSQL & " WHERE CodPerfil=$[" & pCodPerfil & "]"
+			lSQL = lSQL & " WHERE CodPerfil=$[" & UCase(pCodPerfil) & "]"
 			
 			With oSql
 				If .CR_Traduz(lSQL, False) Then
@@ -234,7 +234,7 @@ Public Class Perfil
 			
 			'Vincula Itens do Recurso
 			lSQL = "SELECT * FROM SIS_PERFIL_RECURSO"
-			lSQL = lSQL & " WHERE CodPerfil=$[" & pCodPerfil & "]"
+			lSQL = lSQL & " WHERE CodPerfil=$[" & UCase(pCodPerfil) & "]"
 			
 			With oSql
 				If .CR_Traduz(lSQL, False) Then
@@ -260,7 +260,7 @@ Public Class Perfil
 			
 			'Vincula Tipos de Pessoa
 			lSQL = "SELECT * FROM SIS_PERFIL_TIPOPESSOA"
-			lSQL = lSQL & " WHERE CodPerfil=$[" & pCodPerfil & "]"
+			lSQL = lSQL & " WHERE CodPerfil=$[" & UCase(pCodPerfil) & "]"
 			
 			With oSql
 				If .CR_Traduz(lSQL, False) Then
@@ -649,7 +649,7 @@ TrataErro:
 					
 					'Vincula Modulos
 					lSQL = "SELECT * FROM SIS_PERFIL_MODULO"
-					lSQL = lSQL & " WHERE CodPerfil=$[" & pCodPerfil & "]"
+					lSQL = lSQL & " WHERE CodPerfil=$[" & UCase(pCodPerfil) & "]"
 					
 					With oSql
 						If .CR_Traduz(lSQL, False) Then
@@ -673,7 +673,7 @@ TrataErro:
 					
 					'Vincula Itens do Recurso
 					lSQL = "SELECT * FROM SIS_PERFIL_RECURSO"
-					lSQL = lSQL & " WHERE CodPerfil=$[" & pCodPerfil & "]"
+					lSQL = lSQL & " WHERE CodPerfil=$[" & UCase(pCodPerfil) & "]"
 					
 					With oSql
 						If .CR_Traduz(lSQL, False) Then
@@ -697,7 +697,7 @@ TrataErro:
 					
 					'Vincula Tipos de Pessoa
 					lSQL = "SELECT * FROM SIS_PERFIL_TIPOPESSOA"
-					lSQL = lSQL & " WHERE CodPerfil=$[" & pCodPerfil & "]"
+					lSQL = lSQL & " WHERE CodPerfil=$[" & UCase(pCodPerfil) & "]"
 					
 					With oSql
 						If .CR_Traduz(lSQL, False) Then

@@ -530,11 +530,7 @@ Public Sub Altera()
   Dim wSQL As String = ""
   Dim wRs As ADODB.Recordset
 
-  If Me.SenhaJaFoiUsada(mUsrCodigo, musrSenha) Then
-    Me.mRetorno = 2
-    Exit Sub
-  End If
-  wSQL = "SELECT U.Codigo FROM SIS_USUARIO U WHERE U.Codigo=$[" & mUsrCodigo & "]"
+  wSQL = "SELECT U.Codigo, U.Senha FROM SIS_USUARIO U WHERE U.Codigo=$[" & mUsrCodigo & "]"
 
   With oSql
     If .CR_Traduz(wSQL) Then
@@ -551,6 +547,11 @@ Public Sub Altera()
     Me.mRetorno = 2
     GoTo Altera_FIM
   Else
+    ' A Senha kept as read is no change of password; a password set again is encrypted anew.
+    If "" & wRs("Senha").Value <> musrSenha AndAlso Me.SenhaJaFoiUsada(mUsrCodigo, musrSenha) Then
+      Me.mRetorno = 2
+      GoTo Altera_FIM
+    End If
     wSQL = "UPDATE SIS_USUARIO "
     wSQL = wSQL & " SET Nome=$[" & musrNome
     wSQL = wSQL & "],Senha=$[" & musrSenha
@@ -636,6 +637,7 @@ Public Sub Remove()
     Else
       Call oErro.CR_ExibeErros(1019, .CR_MsgErro & vbCrLf & .CR_SQLGerado, 16, "Usuario: Remove", 0)
       Me.mRetorno = 2
+      If giBDClasse <> 2 Then goBDCnx.RollbackTrans()
       Exit Sub
     End If
   End With
@@ -648,6 +650,7 @@ Public Sub Remove()
     Else
       Call oErro.CR_ExibeErros(1019, .CR_MsgErro & vbCrLf & .CR_SQLGerado, 16, "Usuario: Remove", 0)
       Me.mRetorno = 2
+      If giBDClasse <> 2 Then goBDCnx.RollbackTrans()
       Exit Sub
     End If
   End With
@@ -867,7 +870,7 @@ Public Function EncriptaSenha(ByVal pSenha As String) As String
     EncriptaSenha = ""
     Exit Function
   End If
-  ReDim wL(25)
+  ReDim wL(Math.Max(25, 2 * Len(pSenha) + 1))
   wQt = Len(pSenha)
   wL(1) = CStr(VB6VariantMethods.Chr6(71 - wQt))
   wSenha = "0123456789abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ"
@@ -895,7 +898,7 @@ Public Function EncriptaSenha(ByVal pSenha As String) As String
   wVez = 3
   If wSenh <> "" Then
     Randomize()
-    For ei = 2 To 24
+    For ei = 2 To UBound(wL) - 1
       wOk = False
       Do While Not wOk
         wVez = CShort(64 + Rnd() * 100)
@@ -914,7 +917,7 @@ Public Function EncriptaSenha(ByVal pSenha As String) As String
     Next ei
 
     wSenh = ""
-    For ei = 1 To 25
+    For ei = 1 To UBound(wL)
       wSenh = wSenh & wL(ei)
     Next ei
   End If

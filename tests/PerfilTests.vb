@@ -202,7 +202,7 @@ Public Class PerfilTests
     Dim oCnx As ADODB.Connection = NovaConexao()
     Inicia(oCnx, "adm", 0)
     Dim oPerfil As Perfil = PerfilComVinculos()
-    oPerfil.DuplicaPerfil("P1", "p9")
+    oPerfil.DuplicaPerfil("p1", "p9")
     Assert.Equal(0, oPerfil.Retorno)
     Assert.Equal({"P1|Perfil P1|2|1010", "P9|Perfil P1|2|1010"}, Linhas(oCnx, "SELECT * FROM SIS_PERFIL ORDER BY Codigo", "Codigo", "Denominacao", "Supervisor", "Privilegios"))
     Dim oVinculos As List(Of String) = Linhas(oCnx, TodosOsVinculos, "CodPerfil", "V")
@@ -215,7 +215,7 @@ Public Class PerfilTests
     Dim oCnx As ADODB.Connection = NovaConexao()
     Inicia(oCnx, "adm", 0)
     Dim oPerfil As Perfil = PerfilComVinculos()
-    oPerfil.DuplicaPerfilObsoleto("P1", "novo")
+    oPerfil.DuplicaPerfilObsoleto("p1", "novo")
     Assert.Equal(0, oPerfil.Retorno)
     Assert.Equal({"NOVO001|E01|F012|L012L1|M1|RCAD011100|TF", "NOVO002|E01|F012|L012L2|M1|RCAD011100|TF"},
                  Linhas(oCnx, "SELECT CodPerfil, group_concat(V, '|') AS V FROM (" & TodosOsVinculos & ") WHERE CodPerfil LIKE 'NOVO%' GROUP BY CodPerfil", "CodPerfil", "V"))

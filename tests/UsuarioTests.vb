@@ -127,6 +127,9 @@ Public Class UsuarioTests
     Assert.True(oUsuario.ComparaSenhas(sSenha, oUsuario.EncriptaSenha("Nova99")))
     Assert.Contains(": 1032", Erros(Sub() Assert.False(oUsuario.ComparaSenhas(sSenha, oUsuario.EncriptaSenha("Nova98")))))
     Assert.Equal("", Erros(Sub() Assert.False(oUsuario.ComparaSenhas(sSenha, oUsuario.EncriptaSenha("Nova98"), 1))))
+    Dim sLonga As String = oUsuario.EncriptaSenha("Senha1234567890")
+    Assert.True(oUsuario.ComparaSenhas(sLonga, oUsuario.EncriptaSenha("Senha1234567890")))
+    Assert.False(oUsuario.ComparaSenhas(sLonga, oUsuario.EncriptaSenha("Senha1234567891"), 1))
     oCnx.Execute("UPDATE SIS_USUARIO SET SenhaTrocaProxAcesso=1")
     Assert.True(oUsuario.TrocaSenha("ana", sSenha))
     Assert.Equal({sSenha & "|" & Today.ToString("yyyy-MM-dd") & "|0"}, Linhas(oCnx, "SELECT * FROM SIS_USUARIO", "Senha", "SenhaDataAlteracao", "SenhaTrocaProxAcesso"))
@@ -141,6 +144,9 @@ Public Class UsuarioTests
       Dim oUsuario As Usuario = NovoUsuario("ana", "abc123")
       Dim sHoje As String = Today.ToString("yyyy-MM-dd")
       Assert.Equal({"ANA|" & sHoje & "|" & oUsuario.Senha}, Linhas(oCnx, "SELECT * FROM SIS_USUARIO_HIST_SENHA", "Codigo", "DataAlteracao", "SenhaAnterior"))
+      oUsuario.Nome = "Ana Maria"
+      oUsuario.Altera()
+      Assert.Equal(0, oUsuario.Retorno)
 
       oUsuario.Senha = oUsuario.EncriptaSenha("abc123")
       Assert.Contains(": 1051", Erros(Sub() oUsuario.Altera()))
