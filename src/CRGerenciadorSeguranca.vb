@@ -116,9 +116,6 @@ Erro_CR_GetAcessoTipoPessoa:
         End Get
         Set(ByVal Value As ADODB.Connection)
             ' Conexão com o BD
-            goBDCnx = New ADODB.Connection
-
-            ' Conexão com o BD
             goBDCnx = Value
         End Set
     End Property

@@ -15,7 +15,7 @@ Public Class Perfis
   Private mcolPerfis As New Collection
 
   Public Function Carrega(pUsrID As String) As Integer
-  Dim dsetP As Recordset, sSql As String, oPerfil As New Perfil
+  Dim dsetP As Recordset, sSql As String, oPerfil As Perfil
   On Error GoTo Erro_Carrega
     '
     mcolPerfis = New Collection

@@ -872,7 +872,7 @@ Public Function EncriptaSenha(ByVal pSenha As String) As String
   End If
   ReDim wL(Math.Max(25, 2 * Len(pSenha) + 1))
   wQt = Len(pSenha)
-  wL(1) = CStr(VB6VariantMethods.Chr6(71 - wQt))
+  wL(1) = VB6VariantMethods.Chr6(71 - wQt)
   wSenha = "0123456789abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ"
   wChave = "wZAn0jYaB9oXxCb1WkpD8cVyEq2UldF7rTzGe3SmsH6fRIt4QgJ5uPKhOLvNMi"
   wSenh = ""
@@ -903,7 +903,7 @@ Public Function EncriptaSenha(ByVal pSenha As String) As String
       Do While Not wOk
         wVez = CShort(64 + Rnd() * 100)
         If VB6VariantMethods.Chr6(wVez) >= "A" And VB6VariantMethods.Chr6(wVez) <= "Z" Then
-          wL(ei) = CStr(VB6VariantMethods.Chr6(wVez))
+          wL(ei) = VB6VariantMethods.Chr6(wVez)
           wOk = True
         End If
       Loop
@@ -990,8 +990,7 @@ End Function
 Public Function BuscaPrivPerfil(ByVal pUserID As String, ByVal pNroModulo As Short) As Privilegio
   On Error GoTo ERRO_BPP
   Dim wSQL As String = ""
-  Dim wRS As New ADODB.RecordsetClass
-  Dim wSysAdmin As Short
+  Dim wRS As ADODB.Recordset
   Dim iAcs(4) As String
   Dim wPrivilegio As String = ""
 
@@ -1015,7 +1014,7 @@ Public Function BuscaPrivPerfil(ByVal pUserID As String, ByVal pNroModulo As Sho
     If .CR_Traduz(wSQL) Then
       wRS = goBDCnx.Execute(.CR_SQLGerado, , 0)
     Else
-      wSysAdmin = oErro.CR_ExibeErros(1019, .CR_MsgErro & vbCrLf & .CR_SQLGerado, 16, "Login: BuscaPrivPerfil", 0)
+      Call oErro.CR_ExibeErros(1019, .CR_MsgErro & vbCrLf & .CR_SQLGerado, 16, "Login: BuscaPrivPerfil", 0)
       GoTo BPP_FIM
     End If
   End With
@@ -1052,7 +1051,7 @@ Public Function BuscaPrivPerfil(ByVal pUserID As String, ByVal pNroModulo As Sho
     If .CR_Traduz(wSQL) Then
       wRS = goBDCnx.Execute(.CR_SQLGerado, , 0)
     Else
-      wSysAdmin = oErro.CR_ExibeErros(1019, .CR_MsgErro & vbCrLf & .CR_SQLGerado, 16, "Login: BuscaPrivPerfil", 0)
+      Call oErro.CR_ExibeErros(1019, .CR_MsgErro & vbCrLf & .CR_SQLGerado, 16, "Login: BuscaPrivPerfil", 0)
       GoTo BPP_FIM
     End If
   End With

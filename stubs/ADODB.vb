@@ -20,7 +20,7 @@ Namespace ADODB
     ' Runs the text; a failing statement raises the provider's error. The rows read come back in
     ' the Recordset.
     Public Function Execute(ByVal CommandText As String, Optional ByRef RecordsAffected As Object = Nothing, Optional ByVal Options As Integer = -1) As Recordset
-      Dim oRs As New RecordsetClass
+      Dim oRs As New Recordset
       Using oCmd As SqliteCommand = mCnx.CreateCommand()
         oCmd.CommandText = CommandText
         oCmd.Transaction = mTrans
@@ -105,11 +105,6 @@ Namespace ADODB
         Return Fields(Name)
       End Get
     End Property
-  End Class
-
-  ' What New ADODB.RecordsetClass makes (no rows) and what Connection.Execute returns.
-  Public Class RecordsetClass
-    Inherits Recordset
   End Class
 
 End Namespace
