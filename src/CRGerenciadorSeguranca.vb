@@ -41,7 +41,7 @@ Public Class CRGerenciadorSeguranca
     End Structure
 
     '----------------------------------------------------------------
-    ' Função: CR_set_BDClasse_VB6()
+    ' Função: CR_BDClasse()
     '   Seta a classe de acesso ao BD
     '----------------------------------------------------------------
     Public WriteOnly Property CR_BDClasse() As Short
@@ -52,7 +52,7 @@ Public Class CRGerenciadorSeguranca
     End Property
 
     '----------------------------------------------------------------
-    ' Função: CR_GetAcessoTipoPessoa_VB6()
+    ' Função: CR_GetAcessoTipoPessoa()
     '   Checa se o usuário tem acesso ao tipo de pessoa
     '----------------------------------------------------------------
     Public Function CR_GetAcessoTipoPessoa(ByVal pTipoPessoa As String, ByVal pTipo As crEnumTipoRestricao) As Short
@@ -97,7 +97,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_get_Restricao_VB6()
+    ' Função: CR_Restricao()
     '   Retorna o tipo de permissão do usuário logado
     '----------------------------------------------------------------
     Public ReadOnly Property CR_Restricao() As Short
@@ -107,7 +107,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Property
 
     '----------------------------------------------------------------
-    ' Função: CR_get_BD_Conexao_VB6()
+    ' Função: CR_BDConexao()
     '   Seta ou retorna a conexão com o BD
     '----------------------------------------------------------------
     Public Property CR_BDConexao() As ADODB.Connection
@@ -121,7 +121,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Property
 
     '----------------------------------------------------------------
-    ' Função: CR_set_NroModulo_VB6()
+    ' Função: CR_NroModulo()
     '   Seta ou retorna o número do módulo
     '----------------------------------------------------------------
     Public Property CR_NroModulo() As Short
@@ -134,7 +134,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Property
 
     '----------------------------------------------------------------
-    ' Função: CR_get_Retorno_VB6()
+    ' Função: CR_Retorno()
     '   Retorna o retorno de erro gerado em uma das funções, sub e atributos
     '----------------------------------------------------------------
     Public ReadOnly Property CR_Retorno() As Short
@@ -144,7 +144,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Property
 
     '----------------------------------------------------------------
-    ' Função: CR_set_UserID_VB6()
+    ' Função: CR_UserID()
     '   Seta o código do usuário
     '----------------------------------------------------------------
     Public WriteOnly Property CR_UserID() As String
@@ -154,7 +154,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Property
 
     '----------------------------------------------------------------
-    ' Função: CR_set_UserSupervisor_VB6()
+    ' Função: CR_UserSupervisor()
     '   Seta se o usuário é supervisor
     '----------------------------------------------------------------
     Public WriteOnly Property CR_UserSupervisor() As Short
@@ -164,7 +164,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Property
 
     '----------------------------------------------------------------
-    ' Função: CR_set_UserPrivPerfil_VB6()
+    ' Função: CR_UserPrivPerfil()
     '   Seta os privilégios do perfil do usuário
     '----------------------------------------------------------------
     Public WriteOnly Property CR_UserPrivPerfil() As String
@@ -174,7 +174,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Property
 
     '----------------------------------------------------------------
-    ' Função: CR_NomePrivilegio_VB6()
+    ' Função: CR_NomePrivilegio()
     '   Retorna o nome do privilégio
     '----------------------------------------------------------------
     Public Function CR_NomePrivilegio(ByVal pPrivilegio As crEnumPrivilegios) As String
@@ -193,7 +193,7 @@ Erro_CR_GetAcessoTipoPessoa:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_UsuarioTemAcesso_VB6()
+    ' Função: CR_UsuarioTemAcesso()
     '   Checa se o usuário tem acesso ao módulo
     '----------------------------------------------------------------
     Public Function CR_UsuarioTemAcesso(ByVal pUserID As String, ByVal pNroModulo As Short) As Short
@@ -253,7 +253,7 @@ Erro_CR_UsuarioTemAcesso:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_GetPrivilegiosDoPerfil_VB6()
+    ' Função: CR_GetPrivilegiosDoPerfil()
     '   Retorna os privilégios do perfil
     '----------------------------------------------------------------
     Public Function CR_GetPrivilegiosDoPerfil(ByVal pCodPerfil As String, ByRef rPrivilegios As String) As Boolean
@@ -305,7 +305,7 @@ Erro_CR_GetPrivilegiosDoPerfil:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_Inicializa_VB6()
+    ' Função: CR_Inicializa()
     '   Configura o ambiente inicial de acordo com os parametros do usuário
     '----------------------------------------------------------------
     Public Function CR_Inicializa() As Boolean
@@ -587,7 +587,7 @@ Erro_CR_Inicializa:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_TipoRestricao_VB6()
+    ' Função: CR_TipoRestricao()
     '   Retorna o tipo de restrição de acesso do usuário
     '   Retorno: -1..3
     '         -1  = Erro
@@ -651,7 +651,7 @@ Erro_CR_TipoRestricao:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_GetStrRestricao_VB6()
+    ' Função: CR_GetStrRestricao()
     '   Retorna a string com as empresas/filiais/lotações
     '----------------------------------------------------------------
     Public Function CR_GetStrRestricao(ByVal pEmp As String, ByVal pFil As Short, ByVal pTipo As crEnumTipoRestricao) As String
@@ -745,7 +745,7 @@ Erro_CR_GetStrRestricao:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_GetAcesso_VB6()
+    ' Função: CR_GetAcesso()
     '   Checa se o usuário tem acesso a determinada empresa
     '----------------------------------------------------------------
     Public Function CR_GetAcesso(ByVal pEmp As String, ByVal pFilial As Short, ByVal PCodLotacao As String, ByVal pTipo As crEnumTipoRestricao) As Short
@@ -825,7 +825,7 @@ Erro_CR_GetAcesso:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_GetSqlAplRestricao_VB6()
+    ' Função: CR_GetSqlAplRestricao()
     '   Retorna a string do SQL com as restrições de acordo com o perfil
     '   do usuário. Será utilizado no select para aplicações
     '----------------------------------------------------------------
@@ -958,7 +958,7 @@ Erro_CR_GetSqlAplRestricao:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_GetSqlRelRestricao_VB6()
+    ' Função: CR_GetSqlRelRestricao()
     '   Retorna a string do SQL com as restrições de acordo com o perfil
     '   do usuário. Será utilizado no select do Crystal Reports
     '----------------------------------------------------------------
@@ -1106,7 +1106,7 @@ Erro_CR_GetSqlRelRestricao:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_GetAcessoPessoa_VB6()
+    ' Função: CR_GetAcessoPessoa()
     '   Checa se o usuário tem acesso a determinada pessoa
     '----------------------------------------------------------------
     Public Function CR_GetAcessoPessoa(ByVal pTipo As crEnumTipoRestricao, ByVal pCodPessoa As Integer) As Short
@@ -1158,7 +1158,7 @@ Erro_CR_GetAcessoPessoa:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_ValidaPrivilegioUsuario_VB6()
+    ' Função: CR_ValidaPrivilegioUsuario()
     '   Valida se o privilegio passado esta valido
     '   pUsrPriv são os 4 bytes do perfil do usuario
     '----------------------------------------------------------------
@@ -1205,7 +1205,7 @@ Erro_CR_GetAcessoPessoa:
     End Function
 
     '----------------------------------------------------------------
-    ' Função: CR_LoginDicionario_VB6()
+    ' Função: CR_LoginDicionario()
     '   Valida o usuário e a senha no dicionário
     '----------------------------------------------------------------
     Public Function CR_LoginDicionario(ByVal pUsrID As String, ByVal pUsrPWD As String) As Boolean
