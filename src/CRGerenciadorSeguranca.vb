@@ -621,7 +621,7 @@ Erro_CR_Inicializa:
         For e = 0 To VB6ArrayMethods.UBound6(m_vEmpresa, 1)
             If m_vEmpresa(e).Codigo = pEmp Then
                 'É restrito por filial?
-                If Not m_vEmpresa(e).LinkFil <> -1 Then
+                If m_vEmpresa(e).LinkFil = -1 Then
                     ' Se não tem filiais na Empresa, não há restrição
                     Exit Function
                 End If

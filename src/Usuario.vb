@@ -860,7 +860,7 @@ Public Function EncriptaSenha(ByVal pSenha As String) As String
   Dim wLetra As String = ""
   Dim wPosicao As Short
   Dim wSenh As String = ""
-  Dim wVez As Short = Nothing
+  Dim wVez As Short
   Dim wL() As String
   Dim ei As Short
   Dim wOk As Boolean
@@ -933,7 +933,7 @@ End Function
 
 Public Function ChecaSenha(ByVal pSenha As String) As Boolean
   On Error GoTo ERRO_Verifica
-  Dim wConta As Short = Nothing
+  Dim wConta As Short
   Dim wLetra As String = ""
   Dim wSenha As String = ""
   Dim wVal As Boolean
